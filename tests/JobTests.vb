@@ -1,7 +1,6 @@
 Imports System.IO
 Imports System.Net
 Imports System.Threading
-Imports System.Windows.Forms
 Imports Xunit
 
 ' Each test starts Update as it starts itself (My.MyApplication.Main on an STA thread) against an update

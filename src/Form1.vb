@@ -39,8 +39,8 @@ Public Class Form1
 
         If IO.File.Exists(Application.StartupPath & "\" & fileVersion) Then
             currentVersion = IO.File.ReadAllText(Application.StartupPath & "\" & fileVersion)
-        Else
-            IO.File.Create(Application.StartupPath & "\" & fileVersion)
+        ElseIf fileVersion <> "" Then
+            IO.File.Create(Application.StartupPath & "\" & fileVersion).Close()
         End If
 
         Try
@@ -120,7 +120,13 @@ Public Class Form1
 
     End Sub
 
-    Private Sub DownloadFileCompleted() Handles WC.DownloadFileCompleted
+    Private Sub DownloadFileCompleted(sender As Object, e As ComponentModel.AsyncCompletedEventArgs) Handles WC.DownloadFileCompleted
+        If e.Error IsNot Nothing OrElse e.Cancelled Then
+            Label1.Text = "Connection Error"
+            TextBox1.Text = "There was a error downloading the update." & vbNewLine & "Check you internet connection or firewall."
+            Exit Sub
+        End If
+
         Label1.Text = "Restarting the Software"
         Application.DoEvents()
 

@@ -45,9 +45,10 @@ Public Class JobTests
         context.Response.Close()
     End Sub
 
-    Private Function Start(servedVersion As String, Optional processId As Integer = 0, Optional versionUrl As String = Nothing) As Form1
+    Private Function Start(servedVersion As String, Optional processId As Integer = 0, Optional versionUrl As String = Nothing,
+                           Optional fileVersion As String = Nothing) As Form1
         Files("version.txt") = Text.Encoding.UTF8.GetBytes(servedVersion)
-        Dim args = {"-FileVersion=" & Path.GetFileName(VersionFile), "-versionurl=" & If(versionUrl, Url & "version.txt"),
+        Dim args = {"-FileVersion=" & If(fileVersion, Path.GetFileName(VersionFile)), "-versionurl=" & If(versionUrl, Url & "version.txt"),
                     "-updatetexturl=" & Url & "notes.txt", "-updatefileurl= " & Url & "setup.exe", "-processid=" & processId}
         Closed.Reset()
         Runs.Add(args)
@@ -61,7 +62,11 @@ Public Class JobTests
     Private Shared Function ShowWindows() As Thread
         Dim thread As New Thread(Sub()
                                      For Each args In Runs.GetConsumingEnumerable()
-                                         Global.Update.My.MyApplication.Main(args)
+                                         Try
+                                             Global.Update.My.MyApplication.Main(args)
+                                         Catch ex As Exception
+                                             ' A crash leaves the window's job undone: the test that started it fails on that.
+                                         End Try
                                          Closed.Set()
                                      Next
                                  End Sub) With {.IsBackground = True}
@@ -120,6 +125,13 @@ Public Class JobTests
     End Sub
 
     <Fact>
+    Public Sub EmptyVersionFileNameCountsAsOnePointZero()
+        Dim form = Start("1.0", fileVersion:="")
+        WaitFor(Function() form.Label1.Text = "You are using the latest version.")
+        AssertClosesWithin(5)
+    End Sub
+
+    <Fact>
     Public Sub UpdateAvailableShowsTheNotesAndTheButton()
         Dim form = Start("2.0")
         WaitFor(Function() form.ButtonUpdate.Visible)
@@ -143,6 +155,18 @@ Public Class JobTests
         Assert.Equal(Files("setup.exe"), File.ReadAllBytes(saved))
         Assert.True(program.WaitForExit(5000))
         WaitFor(Function() File.Exists(log))
+    End Sub
+
+    <Fact>
+    Public Sub FailedDownloadIsAConnectionErrorAndEndsNothing()
+        Dim program = Process.Start("sleep", "600")
+        Dim form = Start("2.0", program.Id)
+        WaitFor(Function() form.ButtonUpdate.Visible)
+        form.Invoke(Sub() form.ButtonUpdate.PerformClick())
+        WaitFor(Function() form.TextBox1.Text.Contains("Check you internet connection or firewall."))
+        Assert.Equal("Connection Error", form.Label1.Text)
+        Assert.False(program.WaitForExit(1500))
+        program.Kill()
     End Sub
 
     <Fact>

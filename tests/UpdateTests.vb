@@ -5,7 +5,7 @@ Imports Xunit
 
 ' Each test starts Update as it starts itself (My.MyApplication.Main on an STA thread) against an update
 ' server that the test serves on 127.0.0.1, and reads the window's own controls.
-Public Class JobTests
+Public Class UpdateTests
     Implements IDisposable
 
     Private ReadOnly VersionFile As String = Path.Combine(Application.StartupPath, Guid.NewGuid().ToString() & ".txt")
@@ -65,7 +65,7 @@ Public Class JobTests
                                          Try
                                              Global.Update.My.MyApplication.Main(args)
                                          Catch ex As Exception
-                                             ' A crash leaves the window's job undone: the test that started it fails on that.
+                                             ' A crash leaves the window's work undone: the test that started it fails on that.
                                          End Try
                                          Closed.Set()
                                      Next
